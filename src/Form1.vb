@@ -61,9 +61,8 @@ Public Class Form1
                             rs232.Read(inbuf, 0, numbytes)
                         End If
                         LblVer.Text = "Loaded version: " & inbuf(4) & "." & inbuf(5)
-                        ' The rollback button is shown only when the major number is not 1 and the
-                        ' minor number is not 12.
-                        If (inbuf(4) <> 1) And (inbuf(5) <> 12) Then
+                        ' The rollback button is shown unless the device already runs 1.12.
+                        If (inbuf(4) <> 1) Or (inbuf(5) <> 12) Then
                             ButGoBack.Enabled = True
                             ButGoBack.Visible = True
                             Application.DoEvents()
@@ -100,12 +99,10 @@ Public Class Form1
             rs232 = New SerialPort("COM" + TxtComPort.Text, 115200, Parity.None, 8, StopBits.One)
             rs232.WriteBufferSize = 500
             rs232.Open()
-            rs232.ReceivedBytesThreshold = 1
             rs232.Encoding = System.Text.Encoding.Default
             rs232.RtsEnable = True
             rs232.DtrEnable = True
             rs232.Handshake = Ports.Handshake.None
-            rs232.DiscardNull = False
         Catch ex As Exception
             MsgBox("Unable to open COM port, make sure BravoBex is NOT running: " & ex.Message)
             End

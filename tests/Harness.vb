@@ -1,8 +1,9 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Runs the built program in a folder of its own, as its users start it, and watches its windows
-''' from outside with xdotool.
+''' Runs the built program in a folder of its own as the README's start command does: the device
+''' stand-in on COM1 through socat, the program with the modem-line preload library. Watches the
+''' program's windows from outside with xdotool and reads the stand-in's log.
 ''' </summary>
 Public Class Harness
     Implements IDisposable
@@ -11,23 +12,59 @@ Public Class Harness
     Public Shared ReadOnly Root As String = Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "..", "..", "..", ".."))
     Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "zt-" & Guid.NewGuid().ToString("N"))
     Public Program As Process
+    Private socat As Process
 
     Public Sub New()
         Directory.CreateDirectory(Folder)
     End Sub
 
-    Public Sub StartProgram()
-        Dim info As New ProcessStartInfo("mono", Quote(Path.Combine(Root, "src", "bin", Configuration, "net48", "ZTrollerUpdater.exe")))
+    Private Shared Function Built(ByVal project As String, ByVal file As String) As String
+        Return Path.Combine(Root, project, "bin", Configuration, "net48", file)
+    End Function
+
+    ''' <summary>Links COM1 to a pseudo-terminal joined to the command, by default the device stand-in.</summary>
+    Public Sub StartDevice(ByVal args As String, Optional ByVal command As String = Nothing)
+        If command Is Nothing Then command = "mono '" & Built("stubs", "DeviceStandIn.exe") & "' " & args
+        Dim info As New ProcessStartInfo("socat", "PTY,link=COM1,rawer EXEC:" & Quote(command))
         info.WorkingDirectory = Folder
         info.UseShellExecute = False
+        socat = Process.Start(info)
+        Dim sw As Stopwatch = Stopwatch.StartNew()
+        While Not File.Exists(Path.Combine(Folder, "COM1")) AndAlso sw.ElapsedMilliseconds < 10000
+            Threading.Thread.Sleep(50)
+        End While
+    End Sub
+
+    Public Sub StartProgram()
+        Dim info As New ProcessStartInfo("mono", Quote(Built("src", "ZTrollerUpdater.exe")))
+        info.WorkingDirectory = Folder
+        info.UseShellExecute = False
+        info.EnvironmentVariables("LD_PRELOAD") = Built("stubs", "modemlines.so")
         Program = Process.Start(info)
     End Sub
 
+    ''' <summary>Waits until the stand-in's log holds the text, and returns its lines.</summary>
+    Public Function WaitLog(ByVal text As String, Optional ByVal seconds As Integer = 20) As String()
+        Dim logFile As String = Path.Combine(Folder, "device.log")
+        Dim sw As Stopwatch = Stopwatch.StartNew()
+        Dim log As String = ""
+        Do
+            Threading.Thread.Sleep(100)
+            If File.Exists(logFile) Then log = File.ReadAllText(logFile)
+        Loop Until log.Contains(text) OrElse sw.ElapsedMilliseconds > seconds * 1000
+        Assert.Contains(text, log)
+        Return log.Split(New Char() {ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries)
+    End Function
+
     ''' <summary>Returns the id of the first X window whose name matches the pattern, or fails.</summary>
     Public Function WaitWindow(ByVal pattern As String, Optional ByVal seconds As Integer = 20) As String
-        Dim found As String = Run("timeout", seconds & " xdotool search --sync --name " & Quote(pattern)).Trim()
+        Dim found As String = Run("timeout", seconds & " xdotool search --sync --onlyvisible --name " & Quote(pattern)).Trim()
         Assert.False(found = "", "no window named " & pattern)
         Return found.Split(ControlChars.Lf)(0)
+    End Function
+
+    Public Function IsShown(ByVal pattern As String) As Boolean
+        Return Run("xdotool", "search --onlyvisible --name " & Quote(pattern)).Trim() <> ""
     End Function
 
     Public Sub Click(ByVal pattern As String)
@@ -55,5 +92,9 @@ Public Class Harness
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If Program IsNot Nothing AndAlso Not Program.HasExited Then Program.Kill()
+        ' socat passes SIGTERM on to the stand-in.
+        If socat IsNot Nothing AndAlso Not socat.HasExited Then Run("kill", socat.Id.ToString())
+        If socat IsNot Nothing Then socat.WaitForExit(5000)
+        Directory.Delete(Folder, True)
     End Sub
 End Class
