@@ -169,7 +169,7 @@ Public Class Form1
         ' Anything still arriving within a second is thrown away so the first firmware line's
         ' reply is not confused with leftovers.
         Wait(1000)
-        rs232.Read(inbuf, 0, rs232.BytesToRead) ' make sure buffer is clear
+        If rs232.BytesToRead > 0 Then rs232.Read(inbuf, 0, rs232.BytesToRead) ' make sure buffer is clear
 
         Try
 
@@ -236,6 +236,7 @@ Public Class Form1
             MsgBox("The update may erase the routing table in the Z-Wave controller. If you have communication issues please re-optimize all your devices. In BravoBex, you can do this from the Z-Wave manage page.", MsgBoxStyle.Exclamation, "Please Note")
             Wait(2000)
             ' Reads the new version back before the application ends.
+            ButVer.Enabled = True
             ButVer.PerformClick()
         Catch ex As Exception
             MsgBox("Program Error updating device: " & ex.Message)
@@ -297,7 +298,7 @@ Public Class Form1
 
         End Try
         Wait(1000)
-        rs232.Read(inbuf, 0, rs232.BytesToRead) ' make sure buffer is clear
+        If rs232.BytesToRead > 0 Then rs232.Read(inbuf, 0, rs232.BytesToRead) ' make sure buffer is clear
 
         Try
 
@@ -352,6 +353,7 @@ Public Class Form1
             Next
             MsgBox("Device update completed successfully", MsgBoxStyle.Information, "Done")
             Wait(2000)
+            ButVer.Enabled = True
             ButVer.PerformClick()
         Catch ex As Exception
             MsgBox("Program Error updating device: " & ex.Message)

@@ -22,10 +22,10 @@ Public Class Harness
         Return Path.Combine(Root, project, "bin", Configuration, "net48", file)
     End Function
 
-    ''' <summary>Links COM1 to a pseudo-terminal joined to the command, by default the device stand-in.</summary>
-    Public Sub StartDevice(ByVal args As String, Optional ByVal command As String = Nothing)
-        If command Is Nothing Then command = "mono '" & Built("stubs", "DeviceStandIn.exe") & "' " & args
-        Dim info As New ProcessStartInfo("socat", "PTY,link=COM1,rawer EXEC:" & Quote(command))
+    ''' <summary>Links COM1 to a pseudo-terminal joined to the device stand-in, or to another socat address.</summary>
+    Public Sub StartDevice(ByVal args As String, Optional ByVal address As String = Nothing)
+        If address Is Nothing Then address = "EXEC:mono '" & Built("stubs", "DeviceStandIn.exe") & "' " & args
+        Dim info As New ProcessStartInfo("socat", "PTY,link=COM1,rawer " & Quote(address))
         info.WorkingDirectory = Folder
         info.UseShellExecute = False
         socat = Process.Start(info)
@@ -43,14 +43,18 @@ Public Class Harness
         Program = Process.Start(info)
     End Sub
 
+    Public Function Log() As String
+        Dim logFile As String = Path.Combine(Folder, "device.log")
+        Return If(File.Exists(logFile), File.ReadAllText(logFile), "")
+    End Function
+
     ''' <summary>Waits until the stand-in's log holds the text, and returns its lines.</summary>
     Public Function WaitLog(ByVal text As String, Optional ByVal seconds As Integer = 20) As String()
-        Dim logFile As String = Path.Combine(Folder, "device.log")
         Dim sw As Stopwatch = Stopwatch.StartNew()
-        Dim log As String = ""
+        Dim log As String
         Do
             Threading.Thread.Sleep(100)
-            If File.Exists(logFile) Then log = File.ReadAllText(logFile)
+            log = Me.Log()
         Loop Until log.Contains(text) OrElse sw.ElapsedMilliseconds > seconds * 1000
         Assert.Contains(text, log)
         Return log.Split(New Char() {ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries)
