@@ -95,8 +95,9 @@ Public Class Harness
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If Program IsNot Nothing AndAlso Not Program.HasExited Then Program.Kill()
-        ' socat passes SIGTERM on to the stand-in.
+        ' The next test must not find this program's windows.
+        If Program IsNot Nothing AndAlso Not Program.HasExited Then Program.Kill() : Program.WaitForExit()
+        ' The stand-in ends when socat closes its input.
         If socat IsNot Nothing AndAlso Not socat.HasExited Then Run("kill", socat.Id.ToString())
         If socat IsNot Nothing Then socat.WaitForExit(5000)
         Directory.Delete(Folder, True)
