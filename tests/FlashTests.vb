@@ -75,7 +75,7 @@ Public Class FlashTests
     Public Sub NoAnswerToARecordEndsTheFlash()
         Using h As New Harness()
             ' A device that acknowledges the download request, then stays silent.
-            h.StartDevice("", "SYSTEM:head -c 5 >/dev/null; perl -e print+chr+6 2>/dev/null; exec cat >/dev/null")
+            h.StartPeer("SYSTEM:head -c 5 >/dev/null; perl -e print+chr+6 2>/dev/null; exec cat >/dev/null")
             h.StartProgram()
             Confirm(h, "^Update Now$")
             h.WaitWindow("^Timeout$", 30)

@@ -22,9 +22,13 @@ Public Class Harness
         Return Path.Combine(Root, project, "bin", Configuration, "net48", file)
     End Function
 
-    ''' <summary>Links COM1 to a pseudo-terminal joined to the device stand-in, or to another socat address.</summary>
-    Public Sub StartDevice(ByVal args As String, Optional ByVal address As String = Nothing)
-        If address Is Nothing Then address = "EXEC:mono '" & Built("stubs", "DeviceStandIn.exe") & "' " & args
+    ''' <summary>Links COM1 to a pseudo-terminal joined to the device stand-in, run with the arguments.</summary>
+    Public Sub StartDevice(ByVal args As String)
+        StartPeer("EXEC:mono '" & Built("stubs", "DeviceStandIn.exe") & "' " & args)
+    End Sub
+
+    ''' <summary>Links COM1 to a pseudo-terminal joined to the socat address.</summary>
+    Public Sub StartPeer(ByVal address As String)
         Dim info As New ProcessStartInfo("socat", "PTY,link=COM1,rawer " & Quote(address))
         info.WorkingDirectory = Folder
         info.UseShellExecute = False

@@ -39,7 +39,7 @@ Public Class VersionTests
     <Fact>
     Public Sub NoAnswerEndsTheProgram()
         Using h As New Harness()
-            h.StartDevice("", "SYSTEM:cat >/dev/null")
+            h.StartPeer("SYSTEM:cat >/dev/null")
             h.StartProgram()
             h.Click("^Get Version$")
             h.WaitWindow("^No Response$", 20)
