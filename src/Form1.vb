@@ -114,6 +114,7 @@ Public Class Form1
 
         ButUpdate.Enabled = False
         ButVer.Enabled = False
+        ButGoBack.Enabled = False
         Dim buf(2) As Byte
         Dim inbuf(10000) As Byte
 
@@ -249,6 +250,7 @@ Public Class Form1
     Private Sub ButGoBack_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButGoBack.Click
         ButUpdate.Enabled = False
         ButVer.Enabled = False
+        ButGoBack.Enabled = False
         Dim buf(2) As Byte
         Dim inbuf(10000) As Byte
 
@@ -443,6 +445,8 @@ Public Class Form1
             retval = "Reading resource stream from " & resname & _
      ", Error returned is " & ex.Message
             Return retval
+        Finally
+            resdata.Close()
         End Try
 
         ' The bytes are decoded as UTF-7.

@@ -12,19 +12,30 @@ Public Class FlashTests
         h.Click("^OK$")
     End Sub
 
+    ''' <summary>Clicks the rollback button while a flash runs: no second flash may be offered.</summary>
+    Private Shared Sub AssertRollbackIgnored(ByVal h As Harness)
+        Threading.Thread.Sleep(300)
+        h.Click("^Back to 1.12$")
+        Threading.Thread.Sleep(700)
+        Assert.False(h.IsShown("^Confirm Upgrade$"), "a second flash was offered")
+    End Sub
+
     <Fact>
     Public Sub UpdateNowSendsThe1_17ImageAndReadsTheVersionBack()
         Using h As New Harness()
-            h.StartDevice("1.12")
+            h.StartDevice("1.17")
             h.StartProgram()
+            h.Click("^Get Version$")
+            h.WaitLog("ACK")
             Confirm(h, "^Update Now$")
+            AssertRollbackIgnored(h)
             h.WaitWindow("^Done$", 60)
-            Assert.Equal({DownloadRequest}.Concat(Records("ezctl1_17-5_03.hex")), h.WaitLog(":00000001FF"))
             h.Click("^OK$")
             h.WaitWindow("^Please Note$")
             h.Click("^OK$")
-            Assert.Equal({VersionRequest, "ACK"}, h.WaitLog("ACK").Skip(6))
-            h.AssertEnds()
+            h.AssertEnds(20)
+            Dim expected = {VersionRequest, "ACK", DownloadRequest}.Concat(Records("ezctl1_17-5_03.hex")).Concat({VersionRequest, "ACK"})
+            Assert.Equal(expected, h.WaitLog(":00000001FF"))
         End Using
     End Sub
 
@@ -36,6 +47,7 @@ Public Class FlashTests
             h.Click("^Get Version$")
             h.WaitLog("ACK")
             Confirm(h, "^Back to 1.12$")
+            AssertRollbackIgnored(h)
             h.WaitWindow("^Done$", 60)
             h.Click("^OK$")
             h.AssertEnds(20)
