@@ -53,7 +53,7 @@ Public Class Form1
                     rs232.Read(inbuf, 0, 1)
                     ' Bytes before the ACK are discarded one at a time. The reply that follows
                     ' overwrites inbuf from index 0, so the version sits at inbuf(4) and inbuf(5).
-                    If inbuf(0) = &H6 Then
+                    If inbuf(0) = CHAR_ACK Then
                         Wait(500)
 
                         Dim numbytes As Integer = rs232.BytesToRead
@@ -72,7 +72,7 @@ Public Class Form1
                             Application.DoEvents()
                         End If
                         ' The reply is acknowledged with a single ACK byte.
-                        buf(0) = &H6
+                        buf(0) = CHAR_ACK
                         rs232.Write(buf, 0, 1)
                         Exit While
                     End If
@@ -140,7 +140,7 @@ Public Class Form1
             While True
                 If rs232.BytesToRead > 0 Then
                     rs232.Read(inbuf, 0, 1)
-                    If inbuf(0) = &H6 Then
+                    If inbuf(0) = CHAR_ACK Then
                         Dim numbytes As Integer
 
                         ' After the ACK, replies are drained until 500 ms pass with nothing new.
@@ -273,7 +273,7 @@ Public Class Form1
             While True
                 If rs232.BytesToRead > 0 Then
                     rs232.Read(inbuf, 0, 1)
-                    If inbuf(0) = &H6 Then
+                    If inbuf(0) = CHAR_ACK Then
                         Dim numbytes As Integer
 
                         Do
