@@ -175,12 +175,12 @@ Public Class Form1
         Try
 
 
-            Dim ezctl As String = GetResourceToString("ezctl1_17-5_03.hex")
+            Dim firmware As String = GetResourceToString("ezctl1_17-5_03.hex")
 
             Dim lines() As String
 
             Dim i As Integer
-            lines = Split(ezctl, vbNewLine)
+            lines = Split(firmware, vbNewLine)
             ProgressBar1.Maximum = UBound(lines)
             Dim sw As Stopwatch
             sw = New Stopwatch()
@@ -305,12 +305,12 @@ Public Class Form1
         Try
 
 
-            Dim ezctl As String = GetResourceToString("ztroller_1_12.hex")
+            Dim firmware As String = GetResourceToString("ztroller_1_12.hex")
 
             Dim lines() As String
 
             Dim i As Integer
-            lines = Split(ezctl, vbNewLine)
+            lines = Split(firmware, vbNewLine)
             ProgressBar1.Maximum = UBound(lines)
             Dim sw As Stopwatch
             sw = New Stopwatch()
