@@ -420,7 +420,7 @@ Public Class Form1
         Dim resdata As Stream
         Dim retval As String
         Dim bytesread As Integer
-        Dim strLine As String
+        Dim strText As String
         Dim asm As System.Reflection.Assembly
         Dim encoder As System.Text.UTF7Encoding = New System.Text.UTF7Encoding()
         retval = ""
@@ -450,8 +450,8 @@ Public Class Form1
         End Try
 
         ' The bytes are decoded as UTF-7.
-        strLine = encoder.GetString(resbytes)
-        Return strLine
+        strText = encoder.GetString(resbytes)
+        Return strText
 
     End Function
 End Class
